@@ -38,7 +38,7 @@ Public Class FitbitSetup
     Public Function GetAuthenticateURL() As String
 
         ' The redirect URI must match the one used in AuthenticationVerify to exchange the code.
-        Dim fb As New OAuth2Helper(CurrentPlugin.AppCredentials, "http://localhost")
+        Dim fb As New OAuth2Helper(Main.plugin.AppCredentials, "http://localhost")
         Dim scopes = {"activity", "heartrate", "location", "nutrition", "profile", "settings", "sleep", "social", "weight"}
 
         Dim redirect As String = fb.GenerateAuthUrl(scopes, Nothing)
@@ -90,9 +90,9 @@ Public Class FitbitSetup
         End Try
     End Function
 
-    Public Shared Function GetChildData(deviceref As Integer) As DeviceType
+    Public Shared Function GetChildData(deviceref As Integer) As DeviceTypes
         Try
-            Dim type As DeviceType = utils.PEDGet(DirectCast(utils.hs.GetDeviceByRef(deviceref), DeviceClass).PlugExtraData_Get(utils.hs), "FitbitDeviceType")
+            Dim type As DeviceTypes = utils.PEDGet(DirectCast(utils.hs.GetDeviceByRef(deviceref), DeviceClass).PlugExtraData_Get(utils.hs), "FitbitDeviceType")
 
 
             If type = Nothing Then Return Nothing
@@ -107,7 +107,7 @@ Public Class FitbitSetup
     ''' <summary>
     ''' Stores the type under "FitbitDeviceType" on the child and persists all devices.
     ''' </summary>
-    Public Shared Function SetChildData(deviceref As Integer, type As DeviceType) As Boolean
+    Public Shared Function SetChildData(deviceref As Integer, type As DeviceTypes) As Boolean
         Try
             Dim dev As DeviceClass = utils.hs.GetDeviceByRef(deviceref)
             Dim data = dev.PlugExtraData_Get(utils.hs)
@@ -222,14 +222,14 @@ Public Class FitbitSetup
     Public Async Function AuthenticationVerify(pin As String) As Task(Of Boolean)
 
         Try
-            Dim handler As New OAuth2Helper(CurrentPlugin.AppCredentials, "http://localhost")
+            Dim handler As New OAuth2Helper(Main.plugin.AppCredentials, "http://localhost")
             Dim tok As OAuth2AccessToken = Await handler.ExchangeAuthCodeForAccessTokenAsync(pin)
 
             Console.WriteLine("Token received")
             Console.WriteLine("Type: " & tok.TokenType)
             Console.WriteLine("Expires in: " & tok.ExpiresIn)
 
-            Dim client As New FitbitClient(CurrentPlugin.AppCredentials, tok, True)
+            Dim client As New FitbitClient(Main.plugin.AppCredentials, tok, True)
             Dim atok As OAuth2AccessToken = Await client.RefreshOAuth2TokenAsync()
 
             ' Only this object is updated here. Storing it on the root device is left to
@@ -309,7 +309,7 @@ Public Class FitbitSetup
         ' fails.
         utils.hs.SetDeviceLastChange(root, Now)
 
-        Dim client As New FitbitClient(CurrentPlugin.AppCredentials, AccessToken.ToOAht2AcccessToken, True)
+        Dim client As New FitbitClient(Main.plugin.AppCredentials, AccessToken.ToOAht2AcccessToken, True)
 
         'Refresh first, else the other methods will throw an error. (4.0 error)
         Try
