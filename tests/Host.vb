@@ -27,7 +27,7 @@ Public Module Host
         Directory.CreateDirectory("Config")
         File.WriteAllText("Config/FitbitSeer.ini", "[Fitbit]" & vbLf & "ClientId=TESTAPP" & vbLf & "ClientSecret=s3cret" & vbLf)
         File.WriteAllText("accounts.json", "{""clientId"":""TESTAPP"",""clientSecret"":""s3cret"",""accounts"":[" &
-            Account("ANN1", "Ann", "METRIC", 60, 9000, 8.25, 12) & "," & Account("NED1", "Ned", "en_US", 80, 4000, 10, 3) & "]}")
+            Account("ANN1", "Ann", "METRIC", 60, 9000, 8.4, 12) & "," & Account("NED1", "Ned", "en_US", 80, 4000, 10, 3) & "]}")
         Dim fitbitPort = FreePort()
         FitbitServer.FitbitWebApi.Start("accounts.json", fitbitPort)
         Environment.SetEnvironmentVariable("FITBIT_API_URL", "http://localhost:" & fitbitPort & "/")
@@ -90,7 +90,7 @@ Public Module Host
         Using http As New HttpClient(New HttpClientHandler With {.AllowAutoRedirect = False})
             Dim link = WebUtility.HtmlDecode(Regex.Match(Hspi.ConfigDevice(root, "", 0, False), "href='([^']*oauth2/authorize[^']*)'").Groups(1).Value)
             Dim signIn = WebUtility.HtmlDecode(Regex.Match(http.GetStringAsync(link).Result, "href='([^']*user=" & userId & ")'").Groups(1).Value)
-            Dim redirect = http.GetAsync(New Uri(New Uri(link), signIn)).Result.Headers.Location.ToString()
+            Dim redirect = http.GetAsync(New Uri(New Uri(link), signIn)).Result.Headers.Location.OriginalString
             Assert.StartsWith("http://localhost?code=", redirect)
             Hspi.ConfigDevicePost(root, "id=VerifyCode&AuthorizationCode=" & redirect.Split("="c)(1), "", 0)
         End Using
