@@ -184,9 +184,9 @@ function hsForm(id) {
                 Me.submitForm = submitForm
             End Sub
 
-            ''' <summary>The script call that posts id=&lt;id&gt;&amp;&lt;name&gt;=&lt;value&gt;.</summary>
-            Protected Function PostScript(valueExpression As String) As String
-                Return HttpUtility.HtmlAttributeEncode("hsSend('id=" & Uri.EscapeDataString(id) & "&" & Uri.EscapeDataString(Name) & "=' + encodeURIComponent(" & valueExpression & "))")
+            ''' <summary>The script call that posts id=&lt;id&gt;&amp;&lt;postName, default the name&gt;=&lt;value&gt;.</summary>
+            Protected Function PostScript(valueExpression As String, Optional postName As String = Nothing) As String
+                Return HttpUtility.HtmlAttributeEncode("hsSend('id=" & Uri.EscapeDataString(id) & "&" & Uri.EscapeDataString(If(postName, Name)) & "=' + encodeURIComponent(" & valueExpression & "))")
             End Function
 
             Protected Function Attributes() As String
@@ -277,8 +277,7 @@ function hsForm(id) {
 
             Public Overrides Function Build() As String
                 Dim text = If(showDays, defaultTimeSpan.ToString("d\.hh\:mm\:ss"), defaultTimeSpan.ToString("hh\:mm\:ss"))
-                Dim post = HttpUtility.HtmlAttributeEncode("hsSend('id=" & Uri.EscapeDataString(id) & "&" & Uri.EscapeDataString(id) & "=' + encodeURIComponent(this.value))")
-                Return HttpUtility.HtmlEncode(Label) & "<input type='text' id='" & HttpUtility.HtmlAttributeEncode(id) & "' name='" & HttpUtility.HtmlAttributeEncode(id) & "' size='10' value='" & text & "' onchange=""" & post & """>"
+                Return HttpUtility.HtmlEncode(Label) & "<input type='text' id='" & HttpUtility.HtmlAttributeEncode(id) & "' name='" & HttpUtility.HtmlAttributeEncode(id) & "' size='10' value='" & text & "' onchange=""" & PostScript("this.value", id) & """>"
             End Function
         End Class
 
