@@ -497,7 +497,7 @@ Public Class FitbitSetup
                         End If
                     End If
                 Case DeviceTypes.Activity_Distance
-                    If Use_Activity_Distance AndAlso got_data Then
+                    If Use_Activity_Distance AndAlso got_data AndAlso profile IsNot Nothing Then
                         Dim device_ref As Integer = GetChildDeviceReference(root, e)
                         Dim current_distance As Double = utils.hs.DeviceValue(device_ref)
                         Dim new_distance As Double = 0
@@ -562,7 +562,7 @@ Public Class FitbitSetup
                         ' For example, 80 kg becomes 176.37, shown as "176.4 lbs" and stored
                         ' rounded to one decimal.
                         If Not profile.WeightUnit = "METRIC" Then weight_new = weight_new * 2.20462262185
-                        If weight_new <> weight Then
+                        If Math.Round(weight_new, 1) <> weight Then
 
                             utils.hs.SetDeviceString(weight_ref, weight_new.ToString("f1") & " " & IIf(profile.WeightUnit = "METRIC", "kg", "lbs"), False)
 

@@ -54,9 +54,11 @@ Public Class AccountTests
         Dim ned = AddAccount()
         Authorize(ned, "NED1")
         Hspi.ConfigDevicePost(ned, "id=SaveData&chkUse_Activity_Steps=unchecked", "", 0)
+        Dim pat = AddAccount()
+        Authorize(pat, "PAT1")
         Dim stranger = AddAccount()
         Post("id=timer&oTimespanTimer=00:00:01")
-        WaitFor(Function() Child(ann, Types.HeartRate_Resting) <> 0 AndAlso Child(ned, Types.HeartRate_Resting) <> 0)
+        WaitFor(Function() Child(ann, Types.HeartRate_Resting) <> 0 AndAlso Child(ned, Types.HeartRate_Resting) <> 0 AndAlso Child(pat, Types.HeartRate_Resting) <> 0)
         Threading.Thread.Sleep(2500)
 
         Assert.Equal(15, utils.hs.GetDeviceByRef(ann).AssociatedDevices(utils.hs).Length)
@@ -80,6 +82,11 @@ Public Class AccountTests
         Assert.Equal("6.2 miles", utils.hs.DeviceString(Child(ned, Types.Activity_Distance)))
         Assert.Equal("176.4 | 176.4 lbs", Shows(ned, Types.Profile_Weight))
         Assert.Equal(ned, utils.hs.GetDeviceByRef(Child(ned, Types.Activity_Stairs)).AssociatedDevices(utils.hs).Single())
+
+        ' Pat grants no profile, so the units are unknown: distance and weight are skipped.
+        Assert.Equal(0, Child(pat, Types.Activity_Distance))
+        Assert.Equal(0, Child(pat, Types.Profile_Weight))
+        Assert.Equal(5000, utils.hs.DeviceValue(Child(pat, Types.Activity_Steps)))
 
         Assert.Empty(utils.hs.GetDeviceByRef(stranger).AssociatedDevices(utils.hs))
         Assert.Contains("Could not update Fitbit data because the account isn't authenticated.", LogText())

@@ -8,7 +8,8 @@ Imports System.Threading
 
 ''' <summary>
 ''' Starts the plug-in once through its own Main, in a temporary folder, with the Fitbit Web API
-''' stand-in on a free loopback port serving two accounts: Ann (metric) and Ned (not).
+''' stand-in on a free loopback port serving three accounts: Ann (metric), Ned (not) and Pat, who
+''' grants no profile.
 ''' </summary>
 Public Module Host
     Private ReadOnly Output As New StringWriter
@@ -27,7 +28,8 @@ Public Module Host
         Directory.CreateDirectory("Config")
         File.WriteAllText("Config/FitbitSeer.ini", "[Fitbit]" & vbLf & "ClientId=TESTAPP" & vbLf & "ClientSecret=s3cret" & vbLf)
         File.WriteAllText("accounts.json", "{""clientId"":""TESTAPP"",""clientSecret"":""s3cret"",""accounts"":[" &
-            Account("ANN1", "Ann", "METRIC", 60, 9000, 8.4, 12) & "," & Account("NED1", "Ned", "en_US", 80, 4000, 10, 3) & "]}")
+            Account("ANN1", "Ann", "METRIC", 60, 9000, 8.4, 12) & "," & Account("NED1", "Ned", "en_US", 80, 4000, 10, 3) & "," &
+            Account("PAT1", "Pat", "en_US", 70, 5000, 4, 1).Replace("{""userId""", "{""scope"":""activity heartrate sleep"",""userId""") & "]}")
         Dim fitbitPort = FreePort()
         FitbitServer.FitbitWebApi.Start("accounts.json", fitbitPort)
         Environment.SetEnvironmentVariable("FITBIT_API_URL", "http://localhost:" & fitbitPort & "/")

@@ -1,6 +1,6 @@
 ' Stand-in for the Fitbit Web API, on localhost: OAuth 2 sign-in, code and refresh grants, and the
 ' profile, activity summary, floors and sleep of the accounts in an accounts file (any date asked
-' gets the same day).
+' gets the same day). An account's optional "scope" lists what its user grants; the default is all.
 Imports System.Collections.Concurrent
 Imports System.IO
 Imports System.Net
@@ -142,12 +142,17 @@ Public Module FitbitWebApi
             _refreshTokens(refresh) = userId
             Return New JsonObject From {
                 {"access_token", access}, {"expires_in", 28800}, {"refresh_token", refresh},
-                {"scope", "activity heartrate location nutrition profile settings sleep social weight"},
+                {"scope", Granted(_accounts(userId))},
                 {"token_type", "Bearer"}, {"user_id", userId}}.ToJsonString()
         End Function
 
         Private Function Data(path As String, account As JsonNode, ByRef status As Integer) As String
             Dim floors = Regex.Match(path, "^/1/user/-/activities/floors/date/(\d{4}-\d\d-\d\d)/(\d{4}-\d\d-\d\d)\.json$")
+            Dim scope = If(path.EndsWith("/profile.json"), "profile", If(path.Contains("/sleep/"), "sleep", "activity"))
+            If Not Granted(account).Split(" "c).Contains(scope) Then
+                status = 403
+                Return ErrorJson("insufficient_scope", "This application does not have permission to access " & scope & " data")
+            End If
             If path = "/1/user/-/profile.json" Then Return New JsonObject From {{"user", account("profile").DeepClone()}}.ToJsonString()
             If Regex.IsMatch(path, "^/1/user/-/activities/date/\d{4}-\d\d-\d\d\.json$") Then Return New JsonObject From {{"summary", account("summary").DeepClone()}}.ToJsonString()
             If Regex.IsMatch(path, "^/1/user/-/sleep/date/\d{4}-\d\d-\d\d\.json$") Then Return New JsonObject From {{"sleep", account("sleep").DeepClone()}}.ToJsonString()
@@ -162,6 +167,10 @@ Public Module FitbitWebApi
             End If
             status = 404
             Return ErrorJson("not_found", "No resource at " & path)
+        End Function
+
+        Private Shared Function Granted(account As JsonNode) As String
+            Return If(CStr(account("scope")), "activity heartrate location nutrition profile settings sleep social weight")
         End Function
 
         Private Shared Function ErrorJson(type As String, message As String) As String
