@@ -309,7 +309,7 @@ Public Class FitbitSetup
         ' fails.
         utils.hs.SetDeviceLastChange(root, Now)
 
-        Dim client As New FitbitClient(Main.plugin.AppCredentials, AccessToken.ToOAht2AcccessToken, True)
+        Dim client As New FitbitClient(Main.plugin.AppCredentials, AccessToken.ToOAuth2AccessToken, True)
 
         'Refresh first, else the other methods will throw an error. (4.0 error)
         Try

@@ -1,7 +1,7 @@
 Imports Fitbit.Api.Portable.OAuth2
 
 ''' <summary>
-''' Serializable copy of OAuth2AccessToken's six fields. Set and ToOAht2AcccessToken copy the same
+''' Serializable copy of OAuth2AccessToken's six fields. Set and ToOAuth2AccessToken copy the same
 ''' fields in opposite directions, so a new field must be added to both.
 ''' </summary>
 <Serializable()> Public Class Token
@@ -33,7 +33,7 @@ Imports Fitbit.Api.Portable.OAuth2
         Me.UtcExpirationDate = oauth2Token.UtcExpirationDate
         Console.WriteLine("Token set: " & Me.ToString)
     End Sub
-    Public Function ToOAht2AcccessToken() As OAuth2AccessToken
+    Public Function ToOAuth2AccessToken() As OAuth2AccessToken
         Return New OAuth2AccessToken With {
             .ExpiresIn = Me.ExpiresIn,
             .RefreshToken = Me.RefreshToken,
