@@ -128,22 +128,22 @@ Public Class FitbitSetup
         ' Children are matched by subtype description equal to the enum member name, and the first
         ' match wins. Renaming a DeviceTypes member means the existing device is no longer found
         ' and a new child is created under Name.
-        Dim createnew As Boolean = False
+        Dim found As Boolean = False
 
         For i = 0 To childrefs.Count - 1
 
             Dim child As DeviceClass = utils.hs.GetDeviceByRef(childrefs(i))
 
             If child Is Nothing OrElse Not child.DeviceType_Get(utils.hs).Device_SubType_Description = type.ToString() Then
-                createnew = False
+                found = False
                 Continue For
             End If
 
-            createnew = True
+            found = True
             Return childrefs(i)
         Next
 
-        If Not createnew Then
+        If Not found Then
             ' Reached whenever no child matched, including when the root has no associated
             ' devices.
             Return Main.plugin.CreateChildDevice(rootref, type, Name)

@@ -41,14 +41,14 @@ Public Class HSPI
     ''' </summary>
     Public Function PluginPropertyGet(proc As String, parms() As Object) As Object Implements IPlugInAPI.PluginPropertyGet
         Try
-            Dim method = Me.GetType().GetProperty(proc)
-            If method Is Nothing Then
+            Dim propertyInfo = Me.GetType().GetProperty(proc)
+            If propertyInfo Is Nothing Then
                 Call Log("Property " & proc & " does not exist in this plugin.", LogType.Error)
                 Return Nothing
             End If
             ' An indexed property called with the wrong number of parms throws here, and the error
             ' is logged.
-            Return method.GetValue(Me, parms)
+            Return propertyInfo.GetValue(Me, parms)
         Catch ex As Exception
             Call Log("Error in PluginPropertyGet: " & ex.Message, LogType.Error)
         End Try
@@ -60,12 +60,12 @@ Public Class HSPI
     ''' </summary>
     Sub PluginPropertySet(proc As String, value As Object) Implements IPlugInAPI.PluginPropertySet
         Try
-            Dim method = Me.GetType().GetProperty(proc)
-            If method Is Nothing Then
+            Dim propertyInfo = Me.GetType().GetProperty(proc)
+            If propertyInfo Is Nothing Then
                 Call Log("Property " & proc & " does not exist in this plugin.", LogType.Error)
                 Return
             End If
-            method.SetValue(Me, value, Nothing)
+            propertyInfo.SetValue(Me, value, Nothing)
         Catch ex As Exception
             Call Log("Error in PluginPropertySet: " & ex.Message, LogType.Error)
         End Try
