@@ -368,10 +368,10 @@ Public Class FitbitSetup
 
             StepsCount = result.Steps
 
-            SedentaryMinutesCount = CInt(Math.Round(result.SedentaryMinutes))
-            LightlyActiveMinutesCount = CInt(Math.Round(result.LightlyActiveMinutes))
-            FairlyActiveMinutesCount = CInt(Math.Round(result.FairlyActiveMinutes))
-            VeryActiveMinutesCount = CInt(Math.Round(result.VeryActiveMinutes))
+            SedentaryMinutesCount = result.SedentaryMinutes
+            LightlyActiveMinutesCount = result.LightlyActiveMinutes
+            FairlyActiveMinutesCount = result.FairlyActiveMinutes
+            VeryActiveMinutesCount = result.VeryActiveMinutes
 
             ' Only fairly and very active minutes count as active. For example, 20 + 15 = 35, and
             ' lightly active minutes are left out.

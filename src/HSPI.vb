@@ -132,8 +132,7 @@ Public Class HSPI
         End Select
     End Sub
     Function PollDevice(dvref As Integer) As IPlugInAPI.PollResultInfo Implements IPlugInAPI.PollDevice
-        Dim result As IPlugInAPI.PollResultInfo = Nothing
-        Return result
+        Return Nothing
     End Function
     Function GenPage(link As String) As String Implements HomeSeerAPI.IPlugInAPI.GenPage
         Return Nothing
